@@ -143,7 +143,8 @@ Public Class AcScriptObjects__GeomClean_FindSmallCurves
 
         ' Both resources start as Nothing and are assigned inside the Try, so a failure in
         ' LockDocument or StartTransaction is handled by the Catch below like any other error.
-        Using AcadDocLock As DocumentLock = Nothing, AcTransaction As Transaction = Nothing
+        ' Finally disposes the transaction before the lock.
+        Dim AcadDocLock As DocumentLock = Nothing, AcTransaction As Transaction = Nothing
             Try
 
                 ' The document is locked before the transaction because markers are written to
@@ -320,8 +321,10 @@ Public Class AcScriptObjects__GeomClean_FindSmallCurves
                     TORTERIOMessaging.MessageAdd2("Error in Cboc-function-executre.", ex)
                 End If
                 tmpBool = False
+            Finally
+                If AcTransaction IsNot Nothing Then AcTransaction.Dispose()
+                If AcadDocLock IsNot Nothing Then AcadDocLock.Dispose()
             End Try
-        End Using
 
         Return tmpBool
     End Function

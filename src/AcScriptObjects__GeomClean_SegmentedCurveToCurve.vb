@@ -221,7 +221,7 @@ Public Class AcScriptObjects__GeomClean_SegmentedCurveToCurve
 
 
 
-    Private Function convertToArcCircle(ByRef TrAct As Transaction, ByRef PL As Polyline) As Entity
+    Private Function convertToArcCircle(ByRef TrAct As Transaction, ByRef PL As Curve) As Entity
         Dim Geom As Entity = Nothing
         Dim coll As New Point3dCollection
         Call PL.GetStretchPoints(coll)
@@ -294,11 +294,6 @@ Public Class AcScriptObjects__GeomClean_SegmentedCurveToCurve
                 End If
             End If
         End If
-        Return Geom
-    End Function
-
-    Private Function convertToArcCircle(ByRef TrAct As Transaction, ByRef PL As Polyline2d) As Entity
-        Dim Geom As Entity = Nothing
         Return Geom
     End Function
 
