@@ -116,7 +116,7 @@ Namespace Autodesk.AutoCAD.EditorInput
                 Console.Out.Write(options.Message)
                 Dim line = Console.In.ReadLine()
                 Console.Out.WriteLine(line)
-                If String.IsNullOrWhiteSpace(line) Then Return New PromptEntityResult(PromptStatus.Cancel, ObjectId.Null, New Point3d())
+                If String.IsNullOrWhiteSpace(line) Then Return New PromptEntityResult(PromptStatus.Cancel, ObjectId.Null)
                 Dim c = line.Split(","c), x, y As Double
                 If c.Length <> 2 OrElse Not Double.TryParse(c(0), NumberStyles.Float, CultureInfo.InvariantCulture, x) OrElse
                         Not Double.TryParse(c(1), NumberStyles.Float, CultureInfo.InvariantCulture, y) Then
@@ -128,7 +128,7 @@ Namespace Autodesk.AutoCAD.EditorInput
                     Dim d = DistanceTo(id.Obj, pick)
                     If d <= PickDistance AndAlso d < bestDist Then best = id : bestDist = d
                 Next
-                If best.IsValid Then Return New PromptEntityResult(PromptStatus.OK, best, pick)
+                If best.IsValid Then Return New PromptEntityResult(PromptStatus.OK, best)
                 Console.Out.WriteLine("Nothing found there.")
             Loop
         End Function
@@ -194,10 +194,9 @@ Namespace Autodesk.AutoCAD.EditorInput
     Public NotInheritable Class PromptEntityResult
         Public ReadOnly Property Status As PromptStatus
         Public ReadOnly Property ObjectId As ObjectId
-        Public ReadOnly Property PickedPoint As Point3d
 
-        Friend Sub New(status As PromptStatus, id As ObjectId, pickedPoint As Point3d)
-            Me.Status = status : ObjectId = id : Me.PickedPoint = pickedPoint
+        Friend Sub New(status As PromptStatus, id As ObjectId)
+            Me.Status = status : ObjectId = id
         End Sub
     End Class
 

@@ -475,33 +475,14 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     ''' <summary>Lightweight polyline with straight segments.</summary>
     Public Class Polyline
         Inherits Curve
-        Private pElevation As Double
 
         Public Sub New()
             Verts = New List(Of Point3d)
         End Sub
 
-        Public Sub AddVertexAt(index As Integer, pt As Point2d, bulge As Double, startWidth As Double, endWidth As Double)
-            If bulge <> 0 Then Throw New NotSupportedException("Only straight segments are supported.")
-            Verts.Insert(index, New Point3d(pt.X, pt.Y, pElevation))
-        End Sub
-
-        Public ReadOnly Property NumberOfVertices As Integer
-            Get
-                Return Verts.Count
-            End Get
-        End Property
-
-        Public Function GetPoint2dAt(index As Integer) As Point2d
-            Return New Point2d(Verts(index).X, Verts(index).Y)
-        End Function
-
-        Public Function GetPoint3dAt(index As Integer) As Point3d
-            Return Verts(index)
-        End Function
-
+        ''' <summary>Moves the vertex in X and Y; its elevation stays.</summary>
         Public Sub SetPointAt(index As Integer, pt As Point2d)
-            Verts(index) = New Point3d(pt.X, pt.Y, pElevation)
+            Verts(index) = New Point3d(pt.X, pt.Y, Verts(index).Z)
         End Sub
 
         Public Shadows Property Closed As Boolean
@@ -510,16 +491,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Get
             Set(value As Boolean)
                 VClosed = value
-            End Set
-        End Property
-
-        Public Property Elevation As Double
-            Get
-                Return pElevation
-            End Get
-            Set(value As Double)
-                pElevation = value
-                Verts = Verts.Select(Function(p) New Point3d(p.X, p.Y, value)).ToList()
             End Set
         End Property
 

@@ -201,14 +201,11 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         Public Property LayerId As ObjectId
 
-        ''' <summary>The layer's name; setting it looks the layer up in the entity's database, else the active one's.</summary>
-        Public Property Layer As String
+        ''' <summary>The layer's name.</summary>
+        Public ReadOnly Property Layer As String
             Get
                 Return If(LayerId.IsNull, "", DirectCast(LayerId.Obj, LayerTableRecord).Name)
             End Get
-            Set(value As String)
-                LayerId = If(Database, ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument.Database).Layers()(value)
-            End Set
         End Property
 
         Public Sub SetPropertiesFrom(entity As Entity)
@@ -303,12 +300,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         ''' <summary>Makes the attribute database-resident, owned by the block reference.</summary>
         Public Function AppendAttribute(attributeToAppend As AttributeReference) As ObjectId
-            Dim db = pRef.Database
-            If db Is Nothing Then Throw New InvalidOperationException("The block reference is in no database.")
-            db.Touch(pRef)
-            db.Register(attributeToAppend, pRef.ObjectId)
-            pRef.pAtts.Add(attributeToAppend.ObjectId)
-            Return attributeToAppend.ObjectId
+            Return Database.Append(pRef, pRef.pAtts, attributeToAppend)
         End Function
 
         Public Function GetEnumerator() As IEnumerator(Of ObjectId) Implements IEnumerable(Of ObjectId).GetEnumerator
@@ -338,15 +330,11 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Shared ReadOnly Property ModelSpace As String = "*Model_Space"
 
         Public Function AppendEntity(entity As Entity) As ObjectId
-            If Database Is Nothing Then Throw New InvalidOperationException("The block table record is in no database.")
-            Database.Touch(Me)
-            Database.Register(entity, ObjectId)
-            pItems.Add(entity.ObjectId)
-            Return entity.ObjectId
+            Return Database.Append(Me, pItems, entity)
         End Function
 
         Public Function GetEnumerator() As IEnumerator(Of ObjectId) Implements IEnumerable(Of ObjectId).GetEnumerator
-            Return pItems.Where(Function(i) Not i.IsErased).ToList().GetEnumerator()
+            Return Database.Live(pItems)
         End Function
 
         Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
@@ -373,12 +361,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Property
 
         Public Function Add(value As SymbolTableRecord) As ObjectId
-            If Database Is Nothing Then Throw New InvalidOperationException("The table is in no database.")
             If Has(value.Name) Then Throw New ArgumentException("Duplicate record name '" & value.Name & "'.")
-            Database.Touch(Me)
-            Database.Register(value, ObjectId)
-            pItems.Add(value.ObjectId)
-            Return value.ObjectId
+            Return Database.Append(Me, pItems, value)
         End Function
 
         Private Function Find(name As String) As ObjectId
@@ -387,7 +371,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Function
 
         Public Function GetEnumerator() As IEnumerator(Of ObjectId) Implements IEnumerable(Of ObjectId).GetEnumerator
-            Return pItems.Where(Function(i) Not i.IsErased).ToList().GetEnumerator()
+            Return Database.Live(pItems)
         End Function
 
         Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
@@ -405,11 +389,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
     Public Class DBObjectCollection
         Inherits System.Collections.ObjectModel.Collection(Of DBObject)
-
-        Public Shadows Function Add(value As DBObject) As Integer
-            MyBase.Add(value)
-            Return Count - 1
-        End Function
     End Class
 
     Public Class ObjectIdCollection
@@ -421,11 +400,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Sub New(values() As ObjectId)
             MyBase.New(values.ToList())
         End Sub
-
-        Public Shadows Function Add(value As ObjectId) As Integer
-            MyBase.Add(value)
-            Return Count - 1
-        End Function
     End Class
 
     Public Structure TypedValue
@@ -446,7 +420,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Property Clayer As ObjectId
 
         ''' <summary>A drawing with layer "0" (current) and a block table holding model space.</summary>
-        Public Sub New(Optional buildDefaultDrawing As Boolean = True, Optional noDocument As Boolean = True)
+        Public Sub New()
             Dim lt As New LayerTable()
             Register(lt, ObjectId.Null)
             LayerTableId = lt.ObjectId
@@ -478,6 +452,20 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Friend Sub Touch(o As DBObject)
             TransactionManager.TopTransaction?.Touch(o)
         End Sub
+
+        ''' <summary>Makes the object database-resident in the owner's list of items; returns its id.</summary>
+        Friend Shared Function Append(owner As DBObject, items As List(Of ObjectId), o As DBObject) As ObjectId
+            If owner.Database Is Nothing Then Throw New InvalidOperationException("The " & owner.GetType().Name & " is in no database.")
+            owner.Database.Touch(owner)
+            owner.Database.Register(o, owner.ObjectId)
+            items.Add(o.ObjectId)
+            Return o.ObjectId
+        End Function
+
+        ''' <summary>The ids of the items that are not erased.</summary>
+        Friend Shared Function Live(items As List(Of ObjectId)) As IEnumerator(Of ObjectId)
+            Return items.Where(Function(i) Not i.IsErased).ToList().GetEnumerator()
+        End Function
 
         ''' <summary>Makes the object database-resident with a new handle.</summary>
         Friend Sub Register(o As DBObject, owner As ObjectId)
@@ -545,10 +533,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         Public Sub Commit()
             Finish(True)
-        End Sub
-
-        Public Sub Abort()
-            Finish(False)
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose

@@ -64,13 +64,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Case "CIRCLE"
                     Return New Circle(Pt(f(2)), Vector3d.ZAxis, Num(f(3)))
                 Case "LWPOLYLINE"
-                    Dim pts = f.Skip(3).Select(AddressOf Pt).ToList()
-                    Dim pl As New Polyline With {.Closed = IsClosed(f(2))}
-                    For Each p In pts
-                        pl.AddVertexAt(pl.NumberOfVertices, New Point2d(p.X, p.Y), 0, 0, 0)
-                    Next
-                    If pts.Count > 0 Then pl.Elevation = pts(0).Z
-                    Return pl
+                    Return New Polyline With {.Closed = IsClosed(f(2)), .Verts = f.Skip(3).Select(AddressOf Pt).ToList()}
                 Case "POLYLINE"
                     Dim pts As New Point3dCollection
                     For Each s In f.Skip(3)

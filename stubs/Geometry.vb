@@ -100,17 +100,8 @@ Namespace Autodesk.AutoCAD.Geometry
             End Get
         End Property
 
-        Public Function GetNormal() As Vector3d
-            Dim l = Length
-            Return If(l = 0, Me, Me * (1 / l))
-        End Function
-
         Public Function DotProduct(v As Vector3d) As Double
             Return X * v.X + Y * v.Y + Z * v.Z
-        End Function
-
-        Public Function CrossProduct(v As Vector3d) As Vector3d
-            Return New Vector3d(Y * v.Z - Z * v.Y, Z * v.X - X * v.Z, X * v.Y - Y * v.X)
         End Function
 
         Public Function Negate() As Vector3d
@@ -167,11 +158,6 @@ Namespace Autodesk.AutoCAD.Geometry
 
     Public Class Point3dCollection
         Inherits System.Collections.ObjectModel.Collection(Of Point3d)
-
-        Public Shadows Function Add(value As Point3d) As Integer
-            MyBase.Add(value)
-            Return Count - 1
-        End Function
     End Class
 
     Public Structure Scale3d

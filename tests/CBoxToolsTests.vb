@@ -12,7 +12,8 @@ Public Class CBoxToolsTests
     End Function
 
     Private Function Names(ByVal Doc As Document, ByVal Ids As IEnumerable) As String()
-        Return Ids.Cast(Of ObjectId).Select(Function(Id) Id.ObjectClass.DxfName & "@" & Entities(Doc).Single(Function(E) E.ObjectId = Id).Layer).ToArray
+        Dim All = Entities(Doc)
+        Return Ids.Cast(Of ObjectId).Select(Function(Id) Id.ObjectClass.DxfName & "@" & All.Single(Function(E) E.ObjectId = Id).Layer).ToArray
     End Function
 
     <Fact>
