@@ -366,7 +366,9 @@ Public Class AcScriptObjects__GeomClean_Extend
 
                         Next
 
-                        If SomethingModified = False Then
+                        ' The count goes up only when another pass follows, so it tells the
+                        ' passes that ran.
+                        If SomethingModified = False OrElse NumberOfPasses >= pNumberOfPasses Then
                             Exit While
                         End If
 
@@ -560,6 +562,7 @@ Public Class AcScriptObjects__GeomClean_Extend
                                 ' the old start, which is exactly the added segment.
                                 Dim SplitCurves As DBObjectCollection = tmpCurveDupl.GetSplitCurves(PointColl)
                                 NewCurve = SplitCurves(0)
+                                SplitCurves(1).Dispose()
                             Else
                                 PointColl.Add(tmpEndPnt)
                                 ' Split at the old end point, piece 1 is the added part. For
@@ -567,6 +570,7 @@ Public Class AcScriptObjects__GeomClean_Extend
                                 ' at (10,0) gives (0,0)-(10,0) and (10,0)-(10.0005,0).
                                 Dim SplitCurves As DBObjectCollection = tmpCurveDupl.GetSplitCurves(PointColl)
                                 NewCurve = SplitCurves(1)
+                                SplitCurves(0).Dispose()
                             End If
 
                             If NewCurve IsNot Nothing Then
@@ -592,11 +596,16 @@ Public Class AcScriptObjects__GeomClean_Extend
                             ' returns False and the remaining curves are still processed.
                             TORTERIOMessaging.MessageAdd2("Error extending object &h" & Hex(CurveToExtend.Handle.Value) & " to edge &h" & Hex(CurveDestEdge.Handle.Value), Nothing, TORTERIOMessaging.MsgTypes.Err, False, Nothing)
                             ret = False
+                        Finally
+                            ' The duplicate never enters the database, so it is disposed here.
+                            tmpCurveDupl.Dispose()
                         End Try
 
                     End If
                 End If
 
+            Else
+                ret = False
             End If
         End If
 

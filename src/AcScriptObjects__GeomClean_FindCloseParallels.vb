@@ -304,21 +304,22 @@ Public Class AcScriptObjects__GeomClean_FindCloseParallels
             End If
         End Sub
 
-        Public Function objectExtentsOverlap(ByRef Item2 As myGeomItem) As Boolean
+        Public Function objectExtentsOverlap(ByRef Item2 As myGeomItem, ByVal Tol As Double) As Boolean
             'returns true if objects overlap reaonably (real objects possible not really touching than)
 
             objectExtentsOverlap = False
 
-            ' Only X and Y are compared, so Z is ignored. The comparisons are strict, so
-            ' extents that only meet at an edge do not count as overlapping.
-            If Item2.GeomExtentsMinX < Me.GeomExtentsMaxX Then
+            ' Only X and Y are compared, so Z is ignored. The extents count as overlapping when
+            ' their gap is at most Tol, so two horizontal lines Tol apart, whose extents have no
+            ' height, still overlap.
+            If Item2.GeomExtentsMinX <= Me.GeomExtentsMaxX + Tol Then
                 'Item 2 starts before me ends
-                If Item2.GeomExtentsMaxX > Me.GeomExtentsMinX Then
+                If Item2.GeomExtentsMaxX >= Me.GeomExtentsMinX - Tol Then
                     'item2 does end after I start
                     'item 2 has overlapping extents in X
-                    If Item2.GeomExtentsMinY < Me.GeomExtentsMaxY Then
+                    If Item2.GeomExtentsMinY <= Me.GeomExtentsMaxY + Tol Then
                         'Item 2 starts before me ends
-                        If Item2.GeomExtentsMaxY > Me.GeomExtentsMinY Then
+                        If Item2.GeomExtentsMaxY >= Me.GeomExtentsMinY - Tol Then
                             'item2 does end after I start
                             'item 2 has overlapping extents in y
                             objectExtentsOverlap = True
@@ -556,7 +557,7 @@ Public Class AcScriptObjects__GeomClean_FindCloseParallels
                         Dim myItem01 As myGeomItem = myItems(myIt01)
                         For myIt02 As Integer = myIt01 + 1 To myItems.Count - 1
                             Dim myItem02 As myGeomItem = myItems(myIt02)
-                            If myItem02.objectExtentsOverlap(myItem01) = True Then
+                            If myItem02.objectExtentsOverlap(myItem01, pToleranceAsCloseParallel) = True Then
                                 If myItem02.GeomObjGE.GetDistanceTo(myItem02.GeomObjGE) <= pToleranceAsCloseParallel Then
                                     'item2 is pretty close to item 1, so go for details of all segements of item2
                                     For Each myItem02segment In myItem02.GeomObjSegments
@@ -591,10 +592,11 @@ Public Class AcScriptObjects__GeomClean_FindCloseParallels
                                             Dim myAngItm02Ref02 As Double = myItem02segment.SegMidPntAngle180
 
                                             'get the ratio of angles
-                                            Dim myRatioRef01Ref02 As Double = Math.Abs(myAngItm01Ref01 - myAngItm02Ref02)
+                                            Dim myRatioRef01Ref02 As Double = 90.0 - Math.Abs(90.0 - Math.Abs(myAngItm01Ref01 - myAngItm02Ref02))
 
                                             ' Angles are in degrees in the range [0, 180), so
-                                            ' direction does not matter. The test is strict:
+                                            ' direction does not matter, and the difference wraps
+                                            ' around: 1 and 179 are 2 apart. The test is strict:
                                             ' with the default of 20, a difference of exactly 20
                                             ' does not count as parallel.
                                             If myRatioRef01Ref02 < pToleranceAngDiffMax180 Then
@@ -621,7 +623,10 @@ Public Class AcScriptObjects__GeomClean_FindCloseParallels
                                                     Dim myAngItm01Ref03a As Double = myGeomSegment.convertAngTo180(myItem01.GeomObjDB.GetFirstDerivative(myItem01.GeomObjDB.GetPointAtParameter(myDst2PntPoint3d - 0.00000002)).AngleOnPlane(myPlane))
                                                     Dim myAngItm01Ref03b As Double = myGeomSegment.convertAngTo180(myItem01.GeomObjDB.GetFirstDerivative(myItem01.GeomObjDB.GetPointAtParameter(myDst2PntPoint3d + 0.00000002)).AngleOnPlane(myPlane))
                                                     Dim myAngItm01Ref03 As Double = (myAngItm01Ref03a + myAngItm01Ref03b) / 2
-                                                    Dim myRatioRef02Ref03 As Double = Math.Abs(myAngItm01Ref03 - myAngItm02Ref02)
+                                                    ' Averaged and compared with wrap-around, as above:
+                                                    ' 1 and 179 average to 0, not 90.
+                                                    If Math.Abs(myAngItm01Ref03a - myAngItm01Ref03b) > 90.0 Then myAngItm01Ref03 = (myAngItm01Ref03 + 90.0) Mod 180.0
+                                                    Dim myRatioRef02Ref03 As Double = 90.0 - Math.Abs(90.0 - Math.Abs(myAngItm01Ref03 - myAngItm02Ref02))
                                                     ' The averaged tangent must also be strictly within
                                                     ' pToleranceAngDiffMax180 of the segment's angle. A
                                                     ' point where the tangent turns sharply will usually

@@ -184,8 +184,9 @@ Public Class AcScriptObjects__GeomClean_FindSmallCurves
                             If objID.IsValid AndAlso Not objID.IsErased Then
                                 Dim tmpC As Curve = TryCast(AcTransaction.GetObject(objID, OpenMode.ForRead), Curve)
                                 ' TryCast drops anything that is not a Curve. Curves whose
-                                ' parameter range ends at 0 or below are skipped as well.
-                                If tmpC IsNot Nothing AndAlso tmpC.EndParam > 0 Then curvesAll.Add(tmpC)
+                                ' parameter range ends below 0 are skipped as well; a zero-length
+                                ' line ends at 0 and is kept, so it is marked below.
+                                If tmpC IsNot Nothing AndAlso tmpC.EndParam >= 0 Then curvesAll.Add(tmpC)
                             End If
                         Next
                     End If

@@ -236,9 +236,16 @@ Public Class AcScriptObjects__GeomClean_SegmentedCurveToCurve
                 Y += pt.Y
                 Z += pt.Z
             Next
-            ' The center is the plain average of the vertices and the radius is the mean distance
-            ' to it. For example, (1,0), (0,1), (-1,0) and (0,-1) give center (0,0) and radius 1.
+            ' The center is the circumcenter of the first vertex and the vertices a third and two
+            ' thirds along, so it also holds for an open polyline along part of a circle, where
+            ' the average of the vertices lies off the center. The radius is the mean distance to
+            ' it. For example, (1,0), (0,1), (-1,0) and (0,-1) give center (0,0) and radius 1.
+            ' Z is the average; so are X and Y where those three vertices lie on one line.
             Dim ptCenter As New Point3d(X / coll.Count, Y / coll.Count, Z / coll.Count)
+            Dim vecB As Vector3d = coll(0).GetVectorTo(coll(coll.Count \ 3)), vecC As Vector3d = coll(0).GetVectorTo(coll((2 * coll.Count) \ 3))
+            Dim Det As Double = 2.0 * (vecB.X * vecC.Y - vecB.Y * vecC.X)
+            If Det <> 0.0 Then ptCenter = New Point3d(coll(0).X + (vecC.Y * (vecB.X ^ 2 + vecB.Y ^ 2) - vecB.Y * (vecC.X ^ 2 + vecC.Y ^ 2)) / Det,
+                                                      coll(0).Y + (vecB.X * (vecC.X ^ 2 + vecC.Y ^ 2) - vecC.X * (vecB.X ^ 2 + vecB.Y ^ 2)) / Det, ptCenter.Z)
             Dim avgRadius As Double = 0.0
             For Each pt As Point3d In coll
                 avgRadius += ptCenter.DistanceTo(pt)

@@ -69,11 +69,16 @@ Public Class LicensedFunctionTests
         End Using
     End Sub
 
+    Private ReadOnly ItemType As Type = GetType(AcScriptObjects__GeomClean_FindCloseParallels).GetNestedType("myGeomItem", BindingFlags.NonPublic)
+
+    Private Function GeomItem(ByVal Curve As Entity) As Object
+        Return Activator.CreateInstance(ItemType, BindingFlags.Public Or BindingFlags.Instance, Nothing, {Curve}, Nothing)
+    End Function
+
     <Fact>
     Public Sub FindCloseParallelsSplitsAPolylineIntoSegmentsWithFoldedAngles()
         Dim Doc = OpenDrawing("LWPOLYLINE P OPEN 10,0 0,0 0,-10")
-        Dim ItemType = GetType(AcScriptObjects__GeomClean_FindCloseParallels).GetNestedType("myGeomItem", BindingFlags.NonPublic)
-        Dim Item = Activator.CreateInstance(ItemType, BindingFlags.Public Or BindingFlags.Instance, Nothing, {Entities(Doc)(0)}, Nothing)
+        Dim Item = GeomItem(Entities(Doc)(0))
         Dim Segments = CType(ItemType.GetProperty("GeomObjSegments").GetValue(Item), IEnumerable).Cast(Of Object).ToList
         Dim Segment = Function(Name As String, I As Integer) Segments(I).GetType.GetProperty(Name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Segments(I))
         Assert.Equal(2, Segments.Count)
@@ -81,6 +86,14 @@ Public Class LicensedFunctionTests
         Assert.Equal(New Point3d(0, -5, 0), Segment("SegMidPnt", 1))
         Assert.Equal(0.0, CDbl(Segment("SegMidPntAngle180", 0)), 9)
         Assert.Equal(90.0, CDbl(Segment("SegMidPntAngle180", 1)), 9)
+    End Sub
+
+    <Fact>
+    Public Sub FindCloseParallelsComparesExtentsWithinTolerance2SoHorizontalLinesOverlap()
+        Dim Items = Entities(OpenDrawing("LINE A 0,0 10,0", "LINE B 0,0.01 10,0.01")).Select(AddressOf GeomItem).ToArray
+        Dim Overlap = ItemType.GetMethod("objectExtentsOverlap")
+        Assert.True(CBool(Overlap.Invoke(Items(1), {Items(0), 0.02})))
+        Assert.False(CBool(Overlap.Invoke(Items(1), {Items(0), 0.005})))
     End Sub
 
     <Fact>
