@@ -145,187 +145,187 @@ Public Class AcScriptObjects__GeomClean_FindSmallCurves
         ' LockDocument or StartTransaction is handled by the Catch below like any other error.
         ' Finally disposes the transaction before the lock.
         Dim AcadDocLock As DocumentLock = Nothing, AcTransaction As Transaction = Nothing
-            Try
+        Try
 
-                ' The document is locked before the transaction because markers are written to
-                ' model space.
-                AcadDocLock = AcadDoc.LockDocument()
-                AcTransaction = AcadDoc.Database.TransactionManager.StartTransaction()
+            ' The document is locked before the transaction because markers are written to
+            ' model space.
+            AcadDocLock = AcadDoc.LockDocument()
+            AcTransaction = AcadDoc.Database.TransactionManager.StartTransaction()
 
-                Dim modSP As BlockTableRecord = TORTERIOAcTools.getModelSpace(AcTransaction, AcadDoc.Database, OpenMode.ForWrite)
-                Dim tmpStr As String = CBoxToolsCAD.findBlockByName(pMarkerBlockName, True, True)
-                ' A missing marker block only sets tmpBool to False. Every later step checks
-                ' tmpBool, so nothing is selected, marked or committed.
-                If String.IsNullOrEmpty(tmpStr) Then
-                    If CBoxBase.LanguageCodeShort.ToUpper.StartsWith("DE") Then
-                        TORTERIOMessaging.MessageAdd2("Block mit diesem Namen '" & pMarkerBlockName & "' nicht gefunden, Funktion abgebrochen.")
-                    Else
-                        TORTERIOMessaging.MessageAdd2("Block with that name '" & pMarkerBlockName & "' not found, function cancelled.")
-                    End If
-                    tmpBool = False
+            Dim modSP As BlockTableRecord = TORTERIOAcTools.getModelSpace(AcTransaction, AcadDoc.Database, OpenMode.ForWrite)
+            Dim tmpStr As String = CBoxToolsCAD.findBlockByName(pMarkerBlockName, True, True)
+            ' A missing marker block only sets tmpBool to False. Every later step checks
+            ' tmpBool, so nothing is selected, marked or committed.
+            If String.IsNullOrEmpty(tmpStr) Then
+                If CBoxBase.LanguageCodeShort.ToUpper.StartsWith("DE") Then
+                    TORTERIOMessaging.MessageAdd2("Block mit diesem Namen '" & pMarkerBlockName & "' nicht gefunden, Funktion abgebrochen.")
+                Else
+                    TORTERIOMessaging.MessageAdd2("Block with that name '" & pMarkerBlockName & "' not found, function cancelled.")
                 End If
-                ' The selection filter takes comma-separated lists, so ";" is mapped to ",".
-                ' For example "LINE;ARC" becomes "LINE,ARC".
-                Dim tmpObjFilter As String = pObjectFilter.Replace(";", ",") ' do not allow both "," and ";" - will lead to problem when reading exported entries...
-                ' The property setter trims its value, so a whitespace-only entry arrives here
-                ' as "" and is widened to "*".
-                If String.IsNullOrWhiteSpace(tmpObjFilter) Then tmpObjFilter = "*"
-                Dim tmpLayFilter As String = pLayerFilter.Replace(";", ",") ' do not allow both "," and ";" - will lead to problem when reading exported entries...
-                If String.IsNullOrWhiteSpace(tmpLayFilter) Then tmpLayFilter = "*"
+                tmpBool = False
+            End If
+            ' The selection filter takes comma-separated lists, so ";" is mapped to ",".
+            ' For example "LINE;ARC" becomes "LINE,ARC".
+            Dim tmpObjFilter As String = pObjectFilter.Replace(";", ",") ' do not allow both "," and ";" - will lead to problem when reading exported entries...
+            ' The property setter trims its value, so a whitespace-only entry arrives here
+            ' as "" and is widened to "*".
+            If String.IsNullOrWhiteSpace(tmpObjFilter) Then tmpObjFilter = "*"
+            Dim tmpLayFilter As String = pLayerFilter.Replace(";", ",") ' do not allow both "," and ";" - will lead to problem when reading exported entries...
+            If String.IsNullOrWhiteSpace(tmpLayFilter) Then tmpLayFilter = "*"
 
-                ' make a selection set of Polylines
-                Dim curvesAll As System.Collections.Generic.List(Of Autodesk.AutoCAD.DatabaseServices.Curve) = New System.Collections.Generic.List(Of Autodesk.AutoCAD.DatabaseServices.Curve)()
-                If tmpBool Then
-                    ' does not allow filer on the relevant components at this time
-                    Dim AcSelectionSet As SelectionSet = TORTERIOAcTools.getSelectionSet_ByObjectType(AcadDoc.Editor, tmpObjFilter, tmpLayFilter, True)
-                    ' get curve ids
-                    If AcSelectionSet IsNot Nothing AndAlso AcSelectionSet.GetObjectIds.Length > 0 Then
-                        For Each objID As ObjectId In AcSelectionSet.GetObjectIds()
-                            If objID.IsValid AndAlso Not objID.IsErased Then
-                                Dim tmpC As Curve = TryCast(AcTransaction.GetObject(objID, OpenMode.ForRead), Curve)
-                                ' TryCast drops anything that is not a Curve. Curves whose
-                                ' parameter range ends below 0 are skipped as well; a zero-length
-                                ' line ends at 0 and is kept, so it is marked below.
-                                If tmpC IsNot Nothing AndAlso tmpC.EndParam >= 0 Then curvesAll.Add(tmpC)
-                            End If
-                        Next
-                    End If
-                End If
-
-                ' all curve ids in curvesAll
-                If tmpBool AndAlso (curvesAll Is Nothing OrElse curvesAll.Count = 0) Then
-                    If LanguageCodeShort.ToUpper.StartsWith("DE") Then
-                        TORTERIOAcConn.AcSendMessage("Keine Objekte entsprechend Filter gefunden.", True)
-                    Else
-                        TORTERIOAcConn.AcSendMessage("no objects found matching the filter.", True)
-                    End If
-                    tmpBool = False
-                End If
-
-                Dim tmpNumMark As Integer = 0
-
-                If tmpBool Then
-                    For Each tmpCurve As Curve In curvesAll
-                        ' Types are matched by exact runtime type name, not by inheritance.
-                        ' Anything other than Line, Arc, Circle or Spline, such as polylines,
-                        ' goes to the explode branch.
-                        Dim sType As String = tmpCurve.GetType().Name
-                        If sType = GetType(Line).Name Then
-                            Dim tmpLen As Double = CType(tmpCurve, Line).Length
-                            ' The comparison is inclusive. With Distance = 0 only zero-length
-                            ' objects are marked.
-                            If tmpLen <= pDist Then
-                                Dim pntNew As Point3d = New Point3d()
-                                ' A zero-length curve has no midpoint to evaluate, so the
-                                ' marker goes on its start point.
-                                If tmpLen = 0 Then
-                                    pntNew = tmpCurve.StartPoint
-                                Else
-                                    ' The midpoint in parameter space is used. For StartParam
-                                    ' 0 and EndParam 4 the marker sits at parameter 2.
-                                    pntNew = tmpCurve.GetPointAtParameter((tmpCurve.StartParam + tmpCurve.EndParam) / 2)
-                                End If
-                                createMarker(AcTransaction, modSP, pntNew, tmpCurve.ObjectId)
-                                tmpNumMark += 1
-                            End If
-
-                        ElseIf sType = GetType(Arc).Name Then
-                            Dim tmpLen As Double = CType(tmpCurve, Arc).Length
-                            If tmpLen <= pDist Then
-                                Dim pntNew As Point3d = New Point3d()
-                                If tmpLen = 0 Then
-                                    pntNew = tmpCurve.StartPoint
-                                Else
-                                    pntNew = tmpCurve.GetPointAtParameter((tmpCurve.StartParam + tmpCurve.EndParam) / 2)
-                                End If
-                                createMarker(AcTransaction, modSP, pntNew, tmpCurve.ObjectId)
-                                tmpNumMark += 1
-                            End If
-
-                        ElseIf sType = GetType(Circle).Name Then
-                            ' For a circle this is the full circumference 2πr. With the
-                            ' default Distance 0.01, only circles with a radius up to about
-                            ' 0.0016 are marked.
-                            Dim tmpLen As Double = tmpCurve.GetDistanceAtParameter(tmpCurve.EndParam) - tmpCurve.GetDistanceAtParameter(tmpCurve.StartParam)
-                            If tmpLen <= pDist Then
-                                Dim pntNew As Point3d = New Point3d()
-                                If tmpLen = 0 Then
-                                    pntNew = tmpCurve.StartPoint
-                                Else
-                                    ' A circle's start and end point coincide, so the marker
-                                    ' goes on the centre.
-                                    pntNew = CType(tmpCurve, Circle).Center
-                                End If
-                                createMarker(AcTransaction, modSP, pntNew, tmpCurve.ObjectId)
-                                tmpNumMark += 1
-                            End If
-
-                        ElseIf sType = GetType(Spline).Name Then
-                            ' For a spline the parameter midpoint used below need not be the
-                            ' midpoint by length.
-                            Dim tmpLen As Double = tmpCurve.GetDistanceAtParameter(tmpCurve.EndParam) - tmpCurve.GetDistanceAtParameter(tmpCurve.StartParam)
-                            If tmpLen <= pDist Then
-                                Dim pntNew As Point3d = New Point3d()
-                                If tmpLen = 0 Then
-                                    pntNew = tmpCurve.StartPoint
-                                Else
-                                    pntNew = tmpCurve.GetPointAtParameter((tmpCurve.StartParam + tmpCurve.EndParam) / 2)
-                                End If
-                                createMarker(AcTransaction, modSP, pntNew, tmpCurve.ObjectId)
-                                tmpNumMark += 1
-                            End If
-
-                        Else
-                            Dim acDBObjectCollection As DBObjectCollection = New DBObjectCollection()
-                            ' Exploding yields separate segment curves, so each short segment
-                            ' of one object gets its own marker.
-                            tmpCurve.Explode(acDBObjectCollection)
-                            For Each tmpObj As Curve In acDBObjectCollection
-                                Dim tmpLen As Double = tmpObj.GetDistanceAtParameter(tmpObj.EndParam) - tmpObj.GetDistanceAtParameter(tmpObj.StartParam)
-                                If tmpLen <= pDist Then
-                                    Dim pntNew As Point3d = New Point3d()
-                                    If tmpLen = 0 Then
-                                        pntNew = tmpObj.StartPoint
-                                    Else
-                                        pntNew = tmpObj.GetPointAtParameter((tmpObj.StartParam + tmpObj.EndParam) / 2)
-                                    End If
-                                    ' The marker references the original object, not the
-                                    ' temporary segment. Several markers can therefore carry
-                                    ' the same handle.
-                                    createMarker(AcTransaction, modSP, pntNew, tmpCurve.ObjectId)
-                                    ' The count is of marked segments, not objects. One
-                                    ' polyline can add several.
-                                    tmpNumMark += 1
-                                End If
-                                ' The exploded pieces are never added to the database, so each
-                                ' one is disposed here after it is measured.
-                                tmpObj.Dispose()
-                            Next
+            ' make a selection set of Polylines
+            Dim curvesAll As System.Collections.Generic.List(Of Autodesk.AutoCAD.DatabaseServices.Curve) = New System.Collections.Generic.List(Of Autodesk.AutoCAD.DatabaseServices.Curve)()
+            If tmpBool Then
+                ' does not allow filer on the relevant components at this time
+                Dim AcSelectionSet As SelectionSet = TORTERIOAcTools.getSelectionSet_ByObjectType(AcadDoc.Editor, tmpObjFilter, tmpLayFilter, True)
+                ' get curve ids
+                If AcSelectionSet IsNot Nothing AndAlso AcSelectionSet.GetObjectIds.Length > 0 Then
+                    For Each objID As ObjectId In AcSelectionSet.GetObjectIds()
+                        If objID.IsValid AndAlso Not objID.IsErased Then
+                            Dim tmpC As Curve = TryCast(AcTransaction.GetObject(objID, OpenMode.ForRead), Curve)
+                            ' TryCast drops anything that is not a Curve. Curves whose
+                            ' parameter range ends below 0 are skipped as well; a zero-length
+                            ' line ends at 0 and is kept, so it is marked below.
+                            If tmpC IsNot Nothing AndAlso tmpC.EndParam >= 0 Then curvesAll.Add(tmpC)
                         End If
                     Next
                 End If
-                ' Commit only runs when every step succeeded. Without it, markers inserted in
-                ' this transaction are not kept.
-                If tmpBool Then AcTransaction.Commit()
+            End If
 
-                If tmpBool Then
-                    If LanguageCodeShort.ToUpper.StartsWith("DE") Then
-                        TORTERIOAcConn.AcSendMessage("Objekte/Segemente markiert: " & tmpNumMark.ToString(), True)
-                    Else
-                        TORTERIOAcConn.AcSendMessage("Objects/segments marked: " & tmpNumMark.ToString(), True)
-                    End If
-                End If
-            Catch ex As Exception
+            ' all curve ids in curvesAll
+            If tmpBool AndAlso (curvesAll Is Nothing OrElse curvesAll.Count = 0) Then
                 If LanguageCodeShort.ToUpper.StartsWith("DE") Then
-                    TORTERIOMessaging.MessageAdd2("Fehler bei CBox-Function-Execute.", ex)
+                    TORTERIOAcConn.AcSendMessage("Keine Objekte entsprechend Filter gefunden.", True)
                 Else
-                    TORTERIOMessaging.MessageAdd2("Error in Cboc-function-executre.", ex)
+                    TORTERIOAcConn.AcSendMessage("no objects found matching the filter.", True)
                 End If
                 tmpBool = False
-            Finally
-                If AcTransaction IsNot Nothing Then AcTransaction.Dispose()
-                If AcadDocLock IsNot Nothing Then AcadDocLock.Dispose()
-            End Try
+            End If
+
+            Dim tmpNumMark As Integer = 0
+
+            If tmpBool Then
+                For Each tmpCurve As Curve In curvesAll
+                    ' Types are matched by exact runtime type name, not by inheritance.
+                    ' Anything other than Line, Arc, Circle or Spline, such as polylines,
+                    ' goes to the explode branch.
+                    Dim sType As String = tmpCurve.GetType().Name
+                    If sType = GetType(Line).Name Then
+                        Dim tmpLen As Double = CType(tmpCurve, Line).Length
+                        ' The comparison is inclusive. With Distance = 0 only zero-length
+                        ' objects are marked.
+                        If tmpLen <= pDist Then
+                            Dim pntNew As Point3d = New Point3d()
+                            ' A zero-length curve has no midpoint to evaluate, so the
+                            ' marker goes on its start point.
+                            If tmpLen = 0 Then
+                                pntNew = tmpCurve.StartPoint
+                            Else
+                                ' The midpoint in parameter space is used. For StartParam
+                                ' 0 and EndParam 4 the marker sits at parameter 2.
+                                pntNew = tmpCurve.GetPointAtParameter((tmpCurve.StartParam + tmpCurve.EndParam) / 2)
+                            End If
+                            createMarker(AcTransaction, modSP, pntNew, tmpCurve.ObjectId)
+                            tmpNumMark += 1
+                        End If
+
+                    ElseIf sType = GetType(Arc).Name Then
+                        Dim tmpLen As Double = CType(tmpCurve, Arc).Length
+                        If tmpLen <= pDist Then
+                            Dim pntNew As Point3d = New Point3d()
+                            If tmpLen = 0 Then
+                                pntNew = tmpCurve.StartPoint
+                            Else
+                                pntNew = tmpCurve.GetPointAtParameter((tmpCurve.StartParam + tmpCurve.EndParam) / 2)
+                            End If
+                            createMarker(AcTransaction, modSP, pntNew, tmpCurve.ObjectId)
+                            tmpNumMark += 1
+                        End If
+
+                    ElseIf sType = GetType(Circle).Name Then
+                        ' For a circle this is the full circumference 2πr. With the
+                        ' default Distance 0.01, only circles with a radius up to about
+                        ' 0.0016 are marked.
+                        Dim tmpLen As Double = tmpCurve.GetDistanceAtParameter(tmpCurve.EndParam) - tmpCurve.GetDistanceAtParameter(tmpCurve.StartParam)
+                        If tmpLen <= pDist Then
+                            Dim pntNew As Point3d = New Point3d()
+                            If tmpLen = 0 Then
+                                pntNew = tmpCurve.StartPoint
+                            Else
+                                ' A circle's start and end point coincide, so the marker
+                                ' goes on the centre.
+                                pntNew = CType(tmpCurve, Circle).Center
+                            End If
+                            createMarker(AcTransaction, modSP, pntNew, tmpCurve.ObjectId)
+                            tmpNumMark += 1
+                        End If
+
+                    ElseIf sType = GetType(Spline).Name Then
+                        ' For a spline the parameter midpoint used below need not be the
+                        ' midpoint by length.
+                        Dim tmpLen As Double = tmpCurve.GetDistanceAtParameter(tmpCurve.EndParam) - tmpCurve.GetDistanceAtParameter(tmpCurve.StartParam)
+                        If tmpLen <= pDist Then
+                            Dim pntNew As Point3d = New Point3d()
+                            If tmpLen = 0 Then
+                                pntNew = tmpCurve.StartPoint
+                            Else
+                                pntNew = tmpCurve.GetPointAtParameter((tmpCurve.StartParam + tmpCurve.EndParam) / 2)
+                            End If
+                            createMarker(AcTransaction, modSP, pntNew, tmpCurve.ObjectId)
+                            tmpNumMark += 1
+                        End If
+
+                    Else
+                        Dim acDBObjectCollection As DBObjectCollection = New DBObjectCollection()
+                        ' Exploding yields separate segment curves, so each short segment
+                        ' of one object gets its own marker.
+                        tmpCurve.Explode(acDBObjectCollection)
+                        For Each tmpObj As Curve In acDBObjectCollection
+                            Dim tmpLen As Double = tmpObj.GetDistanceAtParameter(tmpObj.EndParam) - tmpObj.GetDistanceAtParameter(tmpObj.StartParam)
+                            If tmpLen <= pDist Then
+                                Dim pntNew As Point3d = New Point3d()
+                                If tmpLen = 0 Then
+                                    pntNew = tmpObj.StartPoint
+                                Else
+                                    pntNew = tmpObj.GetPointAtParameter((tmpObj.StartParam + tmpObj.EndParam) / 2)
+                                End If
+                                ' The marker references the original object, not the
+                                ' temporary segment. Several markers can therefore carry
+                                ' the same handle.
+                                createMarker(AcTransaction, modSP, pntNew, tmpCurve.ObjectId)
+                                ' The count is of marked segments, not objects. One
+                                ' polyline can add several.
+                                tmpNumMark += 1
+                            End If
+                            ' The exploded pieces are never added to the database, so each
+                            ' one is disposed here after it is measured.
+                            tmpObj.Dispose()
+                        Next
+                    End If
+                Next
+            End If
+            ' Commit only runs when every step succeeded. Without it, markers inserted in
+            ' this transaction are not kept.
+            If tmpBool Then AcTransaction.Commit()
+
+            If tmpBool Then
+                If LanguageCodeShort.ToUpper.StartsWith("DE") Then
+                    TORTERIOAcConn.AcSendMessage("Objekte/Segemente markiert: " & tmpNumMark.ToString(), True)
+                Else
+                    TORTERIOAcConn.AcSendMessage("Objects/segments marked: " & tmpNumMark.ToString(), True)
+                End If
+            End If
+        Catch ex As Exception
+            If LanguageCodeShort.ToUpper.StartsWith("DE") Then
+                TORTERIOMessaging.MessageAdd2("Fehler bei CBox-Function-Execute.", ex)
+            Else
+                TORTERIOMessaging.MessageAdd2("Error in Cboc-function-executre.", ex)
+            End If
+            tmpBool = False
+        Finally
+            If AcTransaction IsNot Nothing Then AcTransaction.Dispose()
+            If AcadDocLock IsNot Nothing Then AcadDocLock.Dispose()
+        End Try
 
         Return tmpBool
     End Function
