@@ -542,12 +542,6 @@ Public Class AcScriptObjects__GeomClean_Extend
                         ' point is where the duplicate is later split to isolate the added piece.
                         Dim tmpStartPnt As Point3d = tmpCurveDupl.StartPoint
                         Dim tmpEndPnt As Point3d = tmpCurveDupl.EndPoint
-                        Dim ExtDistance As Double = 0.0
-                        If forStartPoint Then
-                            ExtDistance = MinDistPnt.DistanceTo(tmpStartPnt)
-                        Else
-                            ExtDistance = MinDistPnt.DistanceTo(tmpEndPnt)
-                        End If
 
                         Try
 

@@ -717,7 +717,6 @@ Public Class AcScriptObjects__GeomClean_FindCloseParallels
         ' All errors are swallowed, so one failed marker does not stop the run or roll back
         ' the other markers.
         Try
-            Dim myBlockName As String = pMarkerBlockName
             Dim myBlockAngle As Double = 0
             Dim myBLockScale As New Scale3d(pMarkerBlScale)
 
@@ -727,7 +726,7 @@ Public Class AcScriptObjects__GeomClean_FindCloseParallels
                 myBlockInsLayerId = CBoxToolsCAD.createLayer(TrAct, ModSP.Database, pMarkerLayerName)
             End If
 
-            Dim myBlackRefId As ObjectId = CBoxToolsCAD.insertBlockRef(myBlockName, ModSP, Pnt, myBlockAngle, myBLockScale, myBlockInsLayerId, True, True, ModSP.Database, TrAct)
+            Dim myBlackRefId As ObjectId = CBoxToolsCAD.insertBlockRef(pMarkerBlockName, ModSP, Pnt, myBlockAngle, myBLockScale, myBlockInsLayerId, True, True, ModSP.Database, TrAct)
             If myBlackRefId.IsValid = True Then
                 'block inserted positive
                 Dim myObjResult As BlockReference = TrAct.GetObject(myBlackRefId, OpenMode.ForRead)

@@ -174,7 +174,7 @@ Public Class AcScriptObjects__GeomClean_FindSmallCurves
             If String.IsNullOrWhiteSpace(tmpLayFilter) Then tmpLayFilter = "*"
 
             ' make a selection set of Polylines
-            Dim curvesAll As System.Collections.Generic.List(Of Autodesk.AutoCAD.DatabaseServices.Curve) = New System.Collections.Generic.List(Of Autodesk.AutoCAD.DatabaseServices.Curve)()
+            Dim curvesAll As New List(Of Curve)
             If tmpBool Then
                 ' does not allow filer on the relevant components at this time
                 Dim AcSelectionSet As SelectionSet = TORTERIOAcTools.getSelectionSet_ByObjectType(AcadDoc.Editor, tmpObjFilter, tmpLayFilter, True)
@@ -334,7 +334,6 @@ Public Class AcScriptObjects__GeomClean_FindSmallCurves
     ' pass in the point to mark with the marker-block. 
     Private Sub createMarker(ByRef TrAct As Transaction, ByRef ModSP As BlockTableRecord, ByVal Pnt As Point3d, ByRef ObjID As ObjectId)
         Try
-            Dim Bl2notate As String = pMarkerBlockName
             Dim BlkScale As New Scale3d(Me.pMarkerBlScale)
             ' This is the fallback when MarkerLayerName is empty.
             Dim Bl2notateLayerID As ObjectId = ModSP.Database.Clayer
@@ -344,7 +343,7 @@ Public Class AcScriptObjects__GeomClean_FindSmallCurves
             End If
 
             ' get insert the block .... at the position per tmpID...
-            Dim tmpBlckRefID As ObjectId = CBoxToolsCAD.insertBlockRef(Bl2notate, ModSP, Pnt, 0.0, BlkScale, Bl2notateLayerID, True, True, ModSP.Database, TrAct)
+            Dim tmpBlckRefID As ObjectId = CBoxToolsCAD.insertBlockRef(pMarkerBlockName, ModSP, Pnt, 0.0, BlkScale, Bl2notateLayerID, True, True, ModSP.Database, TrAct)
             If tmpBlckRefID.IsValid Then
                 Dim br As BlockReference = CType(TrAct.GetObject(tmpBlckRefID, OpenMode.ForRead), BlockReference)
                 If br.AttributeCollection IsNot Nothing AndAlso br.AttributeCollection.Count > 0 Then
@@ -508,7 +507,7 @@ Public Class AcScriptObjects__GeomClean_FindSmallCurves
         Set(value As String)
             If String.IsNullOrEmpty(value) Then
                 Me.pMarkerLayerName = ""
-            ElseIf value.Trim.IndexOfAny(CType(CBoxToolsCAD.CBoxConstants.DisallowedCharForNAMES, Char())) >= 0 Then
+            ElseIf value.Trim.IndexOfAny(CBoxToolsCAD.CBoxConstants.DisallowedCharForNAMES) >= 0 Then
                 If LanguageCodeShort.ToUpper.StartsWith("DE") Then
                     MsgBox("Marker Layername enthält ungültige Zeichen (unzulässig: '" & CBoxToolsCAD.CBoxConstants.DisallowedCharForNAMES & "').")
                 Else

@@ -143,7 +143,7 @@ Public Class AcScriptObjects__GeomClean_SegmentedCurveToCurve
                 ' An uncommitted transaction is disposed in Finally, which discards it.
                 While True
                     trAct = AcadDoc.TransactionManager.StartTransaction()
-                    Dim MsgTex As String = "Polylinie wählen: "
+                    Dim MsgTex As String
                     If LanguageCodeShort.ToUpper.StartsWith("DE") Then
                         MsgTex = "Polylinie wählen: "
                     Else
@@ -284,8 +284,7 @@ Public Class AcScriptObjects__GeomClean_SegmentedCurveToCurve
                     ' the Z axis as its normal.
                     Dim Ang1 As Double = ptCenter.GetVectorTo(PL.StartPoint).Convert2d(New Plane).Angle
                     Dim Ang2 As Double = ptCenter.GetVectorTo(PL.EndPoint).Convert2d(New Plane).Angle
-                    Dim vec1 As Vector3d = Vector3d.ZAxis
-                    Dim arcGeom As Arc = New Arc(ptCenter, vec1, avgRadius, Ang1, Ang2)
+                    Dim arcGeom As Arc = New Arc(ptCenter, Vector3d.ZAxis, avgRadius, Ang1, Ang2)
                     ' The middle vertex decides the arc's direction, because an arc runs
                     ' counterclockwise from its start angle to its end angle. If that vertex lies
                     ' more than twice the tolerance off the arc, the arc covers the wrong side and
@@ -294,8 +293,8 @@ Public Class AcScriptObjects__GeomClean_SegmentedCurveToCurve
                     Dim ClosePt As Point3d = arcGeom.GetClosestPointTo(coll(CInt(coll.Count / 2)), False)
                     If coll(CInt(coll.Count / 2)).DistanceTo(ClosePt) > 2.0 * Me.pTolerance Then
                         'start- and end-angle have to be swapped to get startPoint and endPointCorrect
-                        arcGeom.Dispose() : arcGeom = Nothing
-                        arcGeom = New Arc(ptCenter, vec1, avgRadius, Ang2, Ang1)
+                        arcGeom.Dispose()
+                        arcGeom = New Arc(ptCenter, Vector3d.ZAxis, avgRadius, Ang2, Ang1)
                     End If
                     Geom = arcGeom
                 End If

@@ -18,10 +18,9 @@ Namespace Global.TORTERIO.TORTERIOTools
         End Enum
 
         Public Shared Sub MessageAdd2(ByVal Msg As String, Optional ByVal Ex As Exception = Nothing, Optional ByVal MsgType As MsgTypes = MsgTypes.Err, Optional ByVal WriteLog As Boolean = False, Optional ByVal Owner As Object = Nothing)
-            Dim MsgTex As String = Msg
-            If Ex IsNot Nothing Then MsgTex &= vbLf & Ex.Message
-            Call TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage(MsgTex, True)
-            If MsgType = MsgTypes.Error_MessageBox Then MsgBox(MsgTex, MsgBoxStyle.Critical)
+            If Ex IsNot Nothing Then Msg &= vbLf & Ex.Message
+            Call TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage(Msg, True)
+            If MsgType = MsgTypes.Error_MessageBox Then MsgBox(Msg, MsgBoxStyle.Critical)
         End Sub
 
     End Class
