@@ -430,7 +430,7 @@ Public Class AcScriptObjects__GeomClean_Extend
     Private Function findNearestObject(ByRef SourcePnt As Point3d, ByRef SourceEnt As Curve, ByRef BorderCurves As DBObjectCollection, ByVal Tol As Double) As Curve
         ' Starting at Tol means only a border closer than the tolerance (strictly less) can be
         ' returned. If none qualifies, Nothing is returned and that end is left alone.
-        Dim MIndDist As Double = Tol
+        Dim MinDist As Double = Tol
         Dim NearestCurve As Curve = Nothing
 
         For Each tmpBound As Curve In BorderCurves
@@ -442,8 +442,8 @@ Public Class AcScriptObjects__GeomClean_Extend
                 ' Extend is False, so this is the distance to the curve as drawn, not to its
                 ' extension.
                 Dim tmpDistance As Double = tmpClosestPntToCurve.DistanceTo(SourcePnt)
-                If tmpDistance < MIndDist Then
-                    MIndDist = tmpDistance
+                If tmpDistance < MinDist Then
+                    MinDist = tmpDistance
                     NearestCurve = tmpBound
                     ' A zero distance cannot be beaten, so the first touching border wins.
                     If tmpDistance = 0 Then

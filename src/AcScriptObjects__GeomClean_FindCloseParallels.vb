@@ -591,15 +591,15 @@ Public Class AcScriptObjects__GeomClean_FindCloseParallels
                                             'get the angles of item 2 in the segment-mid-point
                                             Dim myAngItm02Ref02 As Double = myItem02segment.SegMidPntAngle180
 
-                                            'get the ratio of angles
-                                            Dim myRatioRef01Ref02 As Double = 90.0 - Math.Abs(90.0 - Math.Abs(myAngItm01Ref01 - myAngItm02Ref02))
+                                            'get the difference of angles
+                                            Dim myAngDiffRef01Ref02 As Double = 90.0 - Math.Abs(90.0 - Math.Abs(myAngItm01Ref01 - myAngItm02Ref02))
 
                                             ' Angles are in degrees in the range [0, 180), so
                                             ' direction does not matter, and the difference wraps
                                             ' around: 1 and 179 are 2 apart. The test is strict:
                                             ' with the default of 20, a difference of exactly 20
                                             ' does not count as parallel.
-                                            If myRatioRef01Ref02 < pToleranceAngDiffMax180 Then
+                                            If myAngDiffRef01Ref02 < pToleranceAngDiffMax180 Then
                                                 'angles ok, go to detail check
                                                 '2 see if the sides of the "line"-segment is inside of second one between 0 and 1
                                                 'if not, its just a question of the segment-endpoint
@@ -607,7 +607,7 @@ Public Class AcScriptObjects__GeomClean_FindCloseParallels
 
                                                 'only do the test with the 2nd point, as the 1st one is identical
                                                 Dim myTestSegmentSideOk As Boolean = False
-                                                Dim myDst2PntPoint3d As Double = myItem01.GeomObjDB.GetParameterAtPoint(myPnt1stRefItem02)
+                                                Dim myParamPnt1stRefItem02 As Double = myItem01.GeomObjDB.GetParameterAtPoint(myPnt1stRefItem02)
 
                                                 ' Interior points get a second angle check. A
                                                 ' closest point within 0.0001 of item 1's start or
@@ -620,18 +620,18 @@ Public Class AcScriptObjects__GeomClean_FindCloseParallels
                                                     'test if close point is on the "end" of a "segment"-part of an arc/curve...
 
                                                     'all other cases...
-                                                    Dim myAngItm01Ref03a As Double = myGeomSegment.convertAngTo180(myItem01.GeomObjDB.GetFirstDerivative(myItem01.GeomObjDB.GetPointAtParameter(myDst2PntPoint3d - 0.00000002)).AngleOnPlane(myPlane))
-                                                    Dim myAngItm01Ref03b As Double = myGeomSegment.convertAngTo180(myItem01.GeomObjDB.GetFirstDerivative(myItem01.GeomObjDB.GetPointAtParameter(myDst2PntPoint3d + 0.00000002)).AngleOnPlane(myPlane))
+                                                    Dim myAngItm01Ref03a As Double = myGeomSegment.convertAngTo180(myItem01.GeomObjDB.GetFirstDerivative(myItem01.GeomObjDB.GetPointAtParameter(myParamPnt1stRefItem02 - 0.00000002)).AngleOnPlane(myPlane))
+                                                    Dim myAngItm01Ref03b As Double = myGeomSegment.convertAngTo180(myItem01.GeomObjDB.GetFirstDerivative(myItem01.GeomObjDB.GetPointAtParameter(myParamPnt1stRefItem02 + 0.00000002)).AngleOnPlane(myPlane))
                                                     Dim myAngItm01Ref03 As Double = (myAngItm01Ref03a + myAngItm01Ref03b) / 2
                                                     ' Averaged and compared with wrap-around, as above:
                                                     ' 1 and 179 average to 0, not 90.
                                                     If Math.Abs(myAngItm01Ref03a - myAngItm01Ref03b) > 90.0 Then myAngItm01Ref03 = (myAngItm01Ref03 + 90.0) Mod 180.0
-                                                    Dim myRatioRef02Ref03 As Double = 90.0 - Math.Abs(90.0 - Math.Abs(myAngItm01Ref03 - myAngItm02Ref02))
+                                                    Dim myAngDiffRef02Ref03 As Double = 90.0 - Math.Abs(90.0 - Math.Abs(myAngItm01Ref03 - myAngItm02Ref02))
                                                     ' The averaged tangent must also be strictly within
                                                     ' pToleranceAngDiffMax180 of the segment's angle. A
                                                     ' point where the tangent turns sharply will usually
                                                     ' fail here.
-                                                    If myRatioRef02Ref03 < pToleranceAngDiffMax180 Then
+                                                    If myAngDiffRef02Ref03 < pToleranceAngDiffMax180 Then
                                                         'ok, spec point on Item 1 is not beteween the special part of the geometry
                                                         'which means the correct...
                                                         myTestSegmentSideOk = True
@@ -718,7 +718,7 @@ Public Class AcScriptObjects__GeomClean_FindCloseParallels
         ' the other markers.
         Try
             Dim myBlockAngle As Double = 0
-            Dim myBLockScale As New Scale3d(pMarkerBlScale)
+            Dim myBlockScale As New Scale3d(pMarkerBlScale)
 
             'layer 
             Dim myBlockInsLayerId As ObjectId = ModSP.Database.Clayer
@@ -726,10 +726,10 @@ Public Class AcScriptObjects__GeomClean_FindCloseParallels
                 myBlockInsLayerId = CBoxToolsCAD.createLayer(TrAct, ModSP.Database, pMarkerLayerName)
             End If
 
-            Dim myBlackRefId As ObjectId = CBoxToolsCAD.insertBlockRef(pMarkerBlockName, ModSP, Pnt, myBlockAngle, myBLockScale, myBlockInsLayerId, True, True, ModSP.Database, TrAct)
-            If myBlackRefId.IsValid = True Then
+            Dim myBlockRefId As ObjectId = CBoxToolsCAD.insertBlockRef(pMarkerBlockName, ModSP, Pnt, myBlockAngle, myBlockScale, myBlockInsLayerId, True, True, ModSP.Database, TrAct)
+            If myBlockRefId.IsValid = True Then
                 'block inserted positive
-                Dim myObjResult As BlockReference = TrAct.GetObject(myBlackRefId, OpenMode.ForRead)
+                Dim myObjResult As BlockReference = TrAct.GetObject(myBlockRefId, OpenMode.ForRead)
                 If myObjResult.AttributeCollection IsNot Nothing AndAlso myObjResult.AttributeCollection.Count > 0 Then
                     Dim myAttCount As Integer = 0
                     ' The first two valid, non-erased attributes, in collection order, receive
@@ -748,17 +748,17 @@ Public Class AcScriptObjects__GeomClean_FindCloseParallels
                                         'modify input:-
                                         Dim myHandleString1 As String = Hex(ObjID1.Handle.Value)
                                         Dim myHandleString2 As String = Hex(ObjID2.Handle.Value)
-                                        Dim myInputStuff As String = pMarkerBlAtt2
+                                        Dim myAtt2Text As String = pMarkerBlAtt2
                                         ' Only the three spellings %HANDLE1%, %Handle1% and
                                         ' %handle1% are replaced. Other mixed-case spellings
                                         ' stay in the text unchanged.
-                                        myInputStuff = myInputStuff.Replace("%HANDLE1%", myHandleString1)
-                                        myInputStuff = myInputStuff.Replace("%Handle1%", myHandleString1)
-                                        myInputStuff = myInputStuff.Replace("%handle1%", myHandleString1)
-                                        myInputStuff = myInputStuff.Replace("%HANDLE2%", myHandleString2)
-                                        myInputStuff = myInputStuff.Replace("%Handle2%", myHandleString2)
-                                        myInputStuff = myInputStuff.Replace("%handle2%", myHandleString2)
-                                        myAttRef.TextString = myInputStuff
+                                        myAtt2Text = myAtt2Text.Replace("%HANDLE1%", myHandleString1)
+                                        myAtt2Text = myAtt2Text.Replace("%Handle1%", myHandleString1)
+                                        myAtt2Text = myAtt2Text.Replace("%handle1%", myHandleString1)
+                                        myAtt2Text = myAtt2Text.Replace("%HANDLE2%", myHandleString2)
+                                        myAtt2Text = myAtt2Text.Replace("%Handle2%", myHandleString2)
+                                        myAtt2Text = myAtt2Text.Replace("%handle2%", myHandleString2)
+                                        myAttRef.TextString = myAtt2Text
                                     End If
                             End Select
                             ' The counter advances only for attributes that were actually

@@ -336,14 +336,14 @@ Public Class AcScriptObjects__GeomClean_FindSmallCurves
         Try
             Dim BlkScale As New Scale3d(Me.pMarkerBlScale)
             ' This is the fallback when MarkerLayerName is empty.
-            Dim Bl2notateLayerID As ObjectId = ModSP.Database.Clayer
+            Dim MarkerLayerID As ObjectId = ModSP.Database.Clayer
             If Not String.IsNullOrEmpty(Me.pMarkerLayerName) Then
                 ' This is called once per marker, not once per run.
-                Bl2notateLayerID = CBoxToolsCAD.createLayer(TrAct, ModSP.Database, Me.pMarkerLayerName)
+                MarkerLayerID = CBoxToolsCAD.createLayer(TrAct, ModSP.Database, Me.pMarkerLayerName)
             End If
 
             ' get insert the block .... at the position per tmpID...
-            Dim tmpBlckRefID As ObjectId = CBoxToolsCAD.insertBlockRef(pMarkerBlockName, ModSP, Pnt, 0.0, BlkScale, Bl2notateLayerID, True, True, ModSP.Database, TrAct)
+            Dim tmpBlckRefID As ObjectId = CBoxToolsCAD.insertBlockRef(pMarkerBlockName, ModSP, Pnt, 0.0, BlkScale, MarkerLayerID, True, True, ModSP.Database, TrAct)
             If tmpBlckRefID.IsValid Then
                 Dim br As BlockReference = CType(TrAct.GetObject(tmpBlckRefID, OpenMode.ForRead), BlockReference)
                 If br.AttributeCollection IsNot Nothing AndAlso br.AttributeCollection.Count > 0 Then

@@ -137,14 +137,14 @@ Public Class AcScriptObjects__GeomClean_SnapToExistingGeom
                 End If
                 Dim _Ids_ModGeom As ObjectIdCollection = Nothing
                 If executeFunction Then
-                    Dim _SSet_VFlat As SelectionSet = TORTERIOAcTools.getSelectionSet_ByObjectType(AcadDoc.Editor,
+                    Dim _SSet_ModGeom As SelectionSet = TORTERIOAcTools.getSelectionSet_ByObjectType(AcadDoc.Editor,
                                                                                      "*POLY*,LINE",
                                                                                      pLayerFilter_ObjectsToHandle.Replace(";", ","),
                                                                                      True, False, "")
                     ' A Nothing or empty selection stops the run before any target points are
                     ' collected for modification.
-                    If _SSet_VFlat IsNot Nothing AndAlso _SSet_VFlat.GetObjectIds.Length > 0 Then
-                        _Ids_ModGeom = New ObjectIdCollection(_SSet_VFlat.GetObjectIds)
+                    If _SSet_ModGeom IsNot Nothing AndAlso _SSet_ModGeom.GetObjectIds.Length > 0 Then
+                        _Ids_ModGeom = New ObjectIdCollection(_SSet_ModGeom.GetObjectIds)
                     Else
                         If LanguageCodeShort.ToUpper.StartsWith("DE") Then
                             TORTERIOAcConn.AcSendMessage("Keine Objekte entsprechend Filter gefunden ('Layernames of Objects to modify').", True, False, True)
@@ -187,7 +187,7 @@ Public Class AcScriptObjects__GeomClean_SnapToExistingGeom
                     End If
                 End If
                 ' Polyline handles, used as the distinct count of modified objects.
-                Dim _ModVtx As New List(Of Long)
+                Dim _ModObjHandles As New List(Of Long)
                 Dim _ModPts_All As Integer = 0
                 ' The skipped type names, each followed by ";".
                 Dim _ModTypes As String = ""
@@ -239,7 +239,7 @@ Public Class AcScriptObjects__GeomClean_SnapToExistingGeom
                                                         ' once as an object, while _ModPts_All counts every
                                                         ' moved vertex. For example, three vertices moved on
                                                         ' one polyline report 1 / 3.
-                                                        If Not _ModVtx.Contains(PLine.Handle.Value) Then _ModVtx.Add(PLine.Handle.Value)
+                                                        If Not _ModObjHandles.Contains(PLine.Handle.Value) Then _ModObjHandles.Add(PLine.Handle.Value)
                                                     Case Else
                                                         Dim _CrvName As String = Crv.GetType.Name
                                                         ' Wrapping both sides in ";" matches whole type
@@ -277,9 +277,9 @@ Public Class AcScriptObjects__GeomClean_SnapToExistingGeom
                 If executeFunction Then TrAct.Commit()
                 If executeFunction Then
                     If LanguageCodeShort.ToUpper.StartsWith("DE") Then
-                        TORTERIOAcConn.AcSendMessage("Objekte geändert / Punkte geändert: " & _ModVtx.Count.ToString & " / " & _ModPts_All, True, False, True)
+                        TORTERIOAcConn.AcSendMessage("Objekte geändert / Punkte geändert: " & _ModObjHandles.Count.ToString & " / " & _ModPts_All, True, False, True)
                     Else
-                        TORTERIOAcConn.AcSendMessage("Objects modified / points modified: " & _ModVtx.Count.ToString & " / " & _ModPts_All, True, False, True)
+                        TORTERIOAcConn.AcSendMessage("Objects modified / points modified: " & _ModObjHandles.Count.ToString & " / " & _ModPts_All, True, False, True)
                     End If
 
                 End If
