@@ -6,8 +6,9 @@ Imports TORTERIO.CBox.CBoxToolsCAD
 Imports TORTERIO.TORTERIOAcadConn
 
 ''' <summary>
-''' J1-J4 check a licence, which the licence server stand-in always refuses; the tests of their work
-''' begin behind that check and call the code that follows it.
+''' Extend, FindCloseParallels, FindSmallCurves and SnapToExistingGeom check a licence, which the
+''' licence server stand-in always refuses; the tests of their work begin behind that check and
+''' call the code that follows it.
 ''' </summary>
 Public Class LicensedFunctionTests
 
@@ -25,7 +26,7 @@ Public Class LicensedFunctionTests
         Assert.Equal(Before, SavedText(Doc))
     End Sub
 
-    ''' <summary>J1: the end of line A stops 0.0005 short of the crossing edge E.</summary>
+    ''' <summary>The end of line A stops 0.0005 short of the crossing edge E.</summary>
     Private Function ExtendLineEnd(ByVal Modify As Boolean) As Document
         Dim Doc = OpenDrawing("LINE A 0,0 10,0", "LINE E 10.0005,-5 10.0005,5")
         Dim Fn As New AcScriptObjects__GeomClean_Extend With {.ModifyExistingGeom = Modify, .LayerName_NewGeom = "NEW"}

@@ -1,7 +1,7 @@
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.Geometry
 
-''' <summary>J5: picked polylines whose vertices lie on a circle become that circle or arc.</summary>
+''' <summary>Picked polylines whose vertices lie on a circle become that circle or arc.</summary>
 Public Class SegmentedCurveToCurveTests
 
     <Fact>

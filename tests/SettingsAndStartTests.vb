@@ -1,7 +1,7 @@
 Imports System.Globalization
 Imports TORTERIO.CBox.CBoxToolsCAD
 
-''' <summary>J6: settings keep their old value on a bad one; J7: the start loads and names the functions.</summary>
+''' <summary>Settings keep their old value on a bad one; the start loads and names the functions.</summary>
 Public Class SettingsAndStartTests
 
     <Fact>
