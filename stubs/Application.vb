@@ -96,8 +96,8 @@ Namespace Autodesk.AutoCAD.EditorInput
 
         Private Shared Function Matches(id As ObjectId, v As TypedValue) As Boolean
             Select Case v.TypeCode
-                Case 0 : Return Wild(id.ObjectClass.DxfName, CStr(v.Value))
-                Case 8 : Return Wild(DirectCast(id.Obj, Entity).Layer, CStr(v.Value))
+                Case DxfCode.Start : Return Wild(id.ObjectClass.DxfName, CStr(v.Value))
+                Case DxfCode.LayerName : Return Wild(DirectCast(id.Obj, Entity).Layer, CStr(v.Value))
                 Case 67 : Return CInt(v.Value) = 0
             End Select
             Throw New NotSupportedException("Filter code " & v.TypeCode & " is not supported.")
